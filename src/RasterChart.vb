@@ -2003,7 +2003,7 @@ Statement_4:
             i = (pn + m_PixelDepth) \ 7
             pn = 2 ^ (7 * i)
             WriteByte(pc * m_PixelShift(m_PixelDepth) + count \ pn + 128)
-            WriteCompressedNumber(count And (pn - 1))
+            WriteCompressedNumber(count And (pn - 1), i)
         End If
     End Sub
     Private Function PixelColorArgbIndex(ByVal argb As Integer) As Integer
@@ -2027,13 +2027,12 @@ Statement_4:
     Private Sub WriteByte(ByVal number As Integer)
         m_Stream.WriteByte(number)
     End Sub
-    Private Sub WriteCompressedNumber(ByVal number As Integer)
-        Dim i As Integer
+    Private Sub WriteCompressedNumber(ByVal number As Integer, Optional ByVal i As Integer = 0)
         Dim p As Integer
 
-        While number >= 128
-            p = Log2(number)
-            i = p \ 7
+        If i = 0 Then i = (Log2(number) + 6) \ 7
+        While i > 1
+            i -= 1
             p = 2 ^ (7 * i)
             WriteByte(number \ p + 128)
             number = number And (p - 1)

@@ -349,22 +349,27 @@ Public Class RasterChart
             yRowFound = 0
             For yRow = m_RegionYMin To m_RegionYMax
                 y = (yRow - m_RegionYMin) * (bitmap.Height - 1) / (m_RegionYMax - m_RegionYMin)
-                If ReadDataRegion(y, yRow, bitmap, True, pixels) Then
+                If yRow >= 0 And yRow < m_Height Then
                     If y <> yRowFound Then
                         For x = 0 To bitmap.Width - 1
-                            bitmap.SetPixel(x, y, Drawing.Color.FromArgb(pixels(x)))
+                            bitmap.SetPixel(x, yRowFound, Drawing.Color.FromArgb(pixels(x)))
                         Next x
                         color = Drawing.Color.White
                         For x = 0 To bitmap.Width - 1
                             pixels(x) = color.ToArgb()
                         Next x
                     End If
-                    yRowFound = y
-                Else
-                    graphics.Dispose()
-                    Return False
+                    If ReadDataRegion(y, yRow, bitmap, True, pixels) Then
+                        yRowFound = y
+                    Else
+                        graphics.Dispose()
+                        Return False
+                    End If
                 End If
             Next yRow
+            For x = 0 To bitmap.Width - 1
+                bitmap.SetPixel(x, yRowFound, Drawing.Color.FromArgb(pixels(x)))
+            Next x
         Else
             yRowFound = m_RegionYMin - 1
             For y = 0 To bitmap.Height - 1

@@ -207,7 +207,7 @@ Public Class RasterChartTests
     End Sub
 
     ' Writes the bitmap with the header lines, reads the file back and compares the pixels.
-    Private Shared Sub AssertRoundTrip(lines As List(Of String), bitmap As Bitmap)
+    Private Shared Function AssertRoundTrip(lines As List(Of String), bitmap As Bitmap) As String
         Dim fileName = Path.Combine(Path.GetTempPath(), "RasterChartTests.KAP")
         Dim writer As New RasterChart
         Assert.True(writer.ReadHeader(Harbour, Nothing))
@@ -231,7 +231,8 @@ Public Class RasterChartTests
                 End If
             Next x
         Next y
-    End Sub
+        Return fileName
+    End Function
 
     <Fact>
     Public Sub WriteKapReadsBackToTheSamePixels()
@@ -240,7 +241,14 @@ Public Class RasterChartTests
         Assert.True(chart.ReadHeader(Harbour, lines))
         Assert.True(chart.ReadData())
         chart.Close()
-        AssertRoundTrip(lines, chart.m_Bitmap)
+        ' The row index at the end of the written file serves a view.
+        Dim change As Boolean
+        Dim view As New Bitmap(40, 30)
+        Assert.True(chart.ReadHeader(AssertRoundTrip(lines, chart.m_Bitmap), Nothing))
+        Assert.True(chart.RegionSet(48.045, -123.03, 0.8, 40, 30, False, change))
+        Assert.True(chart.RegionGetFromFile(view))
+        chart.Close()
+        Assert.Equal(Red, view.GetPixel(20, 22).ToArgb())
 
         ' Row numbers past 8192, and a run whose length reaches 16384.
         Dim colours() As Color = {Color.White, Color.FromArgb(0, 0, 200), Color.FromArgb(200, 0, 0)}

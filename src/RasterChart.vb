@@ -973,6 +973,7 @@ Public Class RasterChart
         sb1.Length = 0
         While m_Stream.Length > 0
             b = m_Stream.ReadByte()
+            If b = -1 Then Exit While
             Select Case ChrW(b)
                 Case ChrW(&H1A)
                     b = m_Stream.ReadByte()
@@ -1347,6 +1348,7 @@ Public Class RasterChart
         sb1.Length = 0
         While m_Stream.Length > 0
             b = m_Stream.ReadByte()
+            If b = -1 Then Exit While
             Select Case ChrW(b)
                 Case ChrW(&H1A)
                     b = m_Stream.ReadByte()
@@ -1365,6 +1367,7 @@ Public Class RasterChart
                     If Not IsNothing(headerList) Then
                         headerList.Add(str1)
                     End If
+                    If str1.Length < 4 Then Continue While
 
                     Select Case str1.Substring(0, 4)
                         Case "NOS/"

@@ -61,6 +61,13 @@ Public Class RasterChartTests
         Assert.False(chart.ReadHeader(HarbourWith("    RA=80,60,DU=254", "BSB/RA=0,40"), Nothing))
         chart.Close()
         Assert.Contains("BSB/RA=0,40", chart.m_Error)
+
+        ' A header cut before its end.
+        Dim cut = Path.Combine(Path.GetTempPath(), "RasterChartTests.KAP")
+        File.WriteAllText(cut, "BSB/NA=CUT,RA=80,60" & vbCrLf)
+        Assert.False(chart.ReadHeader(cut, Nothing))
+        chart.Close()
+        Assert.Contains("EOF", chart.m_Error)
     End Sub
 
     <Fact>
@@ -82,6 +89,19 @@ Public Class RasterChartTests
         File.Copy(Coast, alone, True)
         Assert.False(chart.ReadHeader(alone, Nothing))
         chart.Close()
+
+        ' A blank header line is passed over; a header cut before its end is an error.
+        Dim latin = Text.Encoding.GetEncoding(28591)
+        Dim copy = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "RasterChartTests")).FullName, "coast.NOS")
+        File.Copy(Path.ChangeExtension(Coast, "GEO"), Path.ChangeExtension(copy, "GEO"), True)
+        Dim header = latin.GetString(File.ReadAllBytes(Coast))
+        File.WriteAllBytes(copy, latin.GetBytes(header.Replace("IFM/2", vbCrLf & "IFM/2")))
+        Assert.True(chart.ReadHeader(copy, Nothing))
+        chart.Close()
+        File.WriteAllBytes(copy, latin.GetBytes(header.Substring(0, header.IndexOf("IFM/2"))))
+        Assert.False(chart.ReadHeader(copy, Nothing))
+        chart.Close()
+        Assert.Contains("EOF", chart.m_Error)
     End Sub
 
     <Fact>

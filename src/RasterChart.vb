@@ -172,6 +172,7 @@ Public Class RasterChart
         m_YLat1Lon2 = 0
         m_YLon3 = 0
 
+        Close()
         If OpenRead(fileName) Then
             m_ChartType = fileName.Substring(fileName.Length - 3)
             Select Case m_ChartType.ToUpper
@@ -363,6 +364,8 @@ Public Class RasterChart
                         yRowFound = y
                     Else
                         graphics.Dispose()
+                        m_Graphics.Dispose()
+                        m_Pen.Dispose()
                         Return False
                     End If
                 End If
@@ -383,6 +386,8 @@ Public Class RasterChart
                         yRowFound = yRow
                     Else
                         graphics.Dispose()
+                        m_Graphics.Dispose()
+                        m_Pen.Dispose()
                         Return False
                     End If
                 End If
@@ -390,6 +395,8 @@ Public Class RasterChart
         End If
 
         graphics.Dispose()
+        m_Graphics.Dispose()
+        m_Pen.Dispose()
         Return True
     End Function
     Private Function ReadDataRegion(ByVal y As Integer, ByVal yRow As Integer, _

@@ -506,16 +506,15 @@ Public Class RasterChart
         Return True
     End Function
     Public Function ReadHeaderLatLon() As Boolean
-        Dim index As Integer
+        Dim lat As Double
+        Dim lon As Double
+        Dim lonError As Double
         Dim x As Double
-        Dim lonX As Double
-        Dim lon16 As Double
-        Dim xp As Double
-        Dim yp As Double
-        Dim x_errsum As Double
-        Dim y_errsum As Double
-        Dim xp_errsum As Double
-        Dim yp_errsum As Double
+        Dim y As Double
+        Dim latErrorSum As Double
+        Dim lonErrorSum As Double
+        Dim xErrorSum As Double
+        Dim yErrorSum As Double
         Dim count As Integer = m_Reference.Count
 
         If count < 2 Then
@@ -532,34 +531,32 @@ Public Class RasterChart
         End If
 
         m_HeaderOk = True
-        x_errsum = 0
-        y_errsum = 0
-        xp_errsum = 0
-        yp_errsum = 0
-        index = 0
+        latErrorSum = 0
+        lonErrorSum = 0
+        xErrorSum = 0
+        yErrorSum = 0
         For Each reference In m_Reference
-            GetLatLon(reference.X, reference.Y, x, lonX)
-            GetXY(reference.Lat, reference.Lon, xp, yp)
+            GetLatLon(reference.X, reference.Y, lat, lon)
+            GetXY(reference.Lat, reference.Lon, x, y)
 
-            index += 1
-            lon16 = reference.Lon - lonX
-            If lon16 > 180 Then
-                lon16 = lon16 - 360
+            lonError = reference.Lon - lon
+            If lonError > 180 Then
+                lonError = lonError - 360
             End If
-            If lon16 < -180 Then
-                lon16 = lon16 + 360
+            If lonError < -180 Then
+                lonError = lonError + 360
             End If
 
-            x_errsum += (reference.Lat - x) ^ 2
-            y_errsum += (lon16) ^ 2
-            xp_errsum += (reference.X - xp) ^ 2
-            yp_errsum += (reference.Y - yp) ^ 2
+            latErrorSum += (reference.Lat - lat) ^ 2
+            lonErrorSum += lonError ^ 2
+            xErrorSum += (reference.X - x) ^ 2
+            yErrorSum += (reference.Y - y) ^ 2
         Next reference
 
-        m_RefRmsLat = Math.Sqrt(CDbl(x_errsum / m_Reference.Count))
-        m_RefRmsLon = Math.Sqrt(CDbl(y_errsum / m_Reference.Count))
-        m_RefRmsX = Math.Sqrt(CDbl(xp_errsum / m_Reference.Count))
-        m_RefRmsY = Math.Sqrt(CDbl(yp_errsum / m_Reference.Count))
+        m_RefRmsLat = Math.Sqrt(latErrorSum / m_Reference.Count)
+        m_RefRmsLon = Math.Sqrt(lonErrorSum / m_Reference.Count)
+        m_RefRmsX = Math.Sqrt(xErrorSum / m_Reference.Count)
+        m_RefRmsY = Math.Sqrt(yErrorSum / m_Reference.Count)
 
         GetLatLon(1, 1, m_LatMax, m_LonMin)
         GetLatLon(m_Width, m_Height, m_LatMin, m_LonMax)

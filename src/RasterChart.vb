@@ -564,80 +564,69 @@ Public Class RasterChart
         Return True
     End Function
     Private Function ReadHeaderLatLon3() As Boolean
-        Dim index As Integer
-        Dim count As Integer
+        Dim singular As Integer
         Dim A() As Double
         Dim B() As Double
-        Dim x1 As Double
-        Dim x2 As Double
-        Dim x3 As Double
-        Dim x4 As Double
-        Dim x5 As Double
-        Dim x6 As Double
-        Dim x7 As Double
-        Dim x8 As Double
-        Dim x9 As Double
-        Dim x10 As Double
-        Dim x11 As Double
-        Dim x12 As Double
-        Dim x13 As Double
-        Dim x14 As Double
-        Dim x15 As Double
-        Dim x16 As Double
-        Dim x17 As Double
-        Dim x18 As Double
-        Dim x19 As Double
-        Dim x20 As Double
+        Dim sumLat As Double
+        Dim sumLat2 As Double
+        Dim sumLatLon As Double
+        Dim sumLatX As Double
+        Dim sumLatY As Double
+        Dim sumLon As Double
+        Dim sumLon2 As Double
+        Dim sumLonX As Double
+        Dim sumLonY As Double
+        Dim count As Double
+        Dim sumX As Double
+        Dim sumX2 As Double
+        Dim sumXY As Double
+        Dim sumY As Double
+        Dim sumY2 As Double
 
-        x1 = 0
-        x2 = 0
-        x3 = 0
-        x4 = 0
-        x5 = 0
-        x6 = 0
-        x7 = 0
-        x8 = 0
-        x9 = 0
-        x10 = 0
-        x11 = 0
-        x12 = 0
-        x13 = 0
-        x14 = 0
-        x15 = 0
-        x16 = 0
-        x17 = 0
-        x18 = 0
-        x19 = 0
-        x20 = 0
+        sumLat = 0
+        sumLat2 = 0
+        sumLatLon = 0
+        sumLatX = 0
+        sumLatY = 0
+        sumLon = 0
+        sumLon2 = 0
+        sumLonX = 0
+        sumLonY = 0
+        count = 0
+        sumX = 0
+        sumX2 = 0
+        sumXY = 0
+        sumY = 0
+        sumY2 = 0
         For Each reference In m_Reference
-            x1 += reference.Lat
-            x2 += reference.Lat ^ 2
-            x3 += reference.Lat * reference.Lon
-            x4 += reference.Lat * reference.X
-            x5 += reference.Lat * reference.Y
-            x6 += reference.Lon
-            x7 += reference.Lon ^ 2
-            x8 += reference.Lon * reference.X
-            x9 += reference.Lon * reference.Y
-            x10 += 1
-            x11 += reference.X
-            x12 += reference.X ^ 2
-            x13 += reference.X * reference.Y
-            x14 += reference.Y
-            x15 += reference.Y ^ 2
+            sumLat += reference.Lat
+            sumLat2 += reference.Lat ^ 2
+            sumLatLon += reference.Lat * reference.Lon
+            sumLatX += reference.Lat * reference.X
+            sumLatY += reference.Lat * reference.Y
+            sumLon += reference.Lon
+            sumLon2 += reference.Lon ^ 2
+            sumLonX += reference.Lon * reference.X
+            sumLonY += reference.Lon * reference.Y
+            count += 1
+            sumX += reference.X
+            sumX2 += reference.X ^ 2
+            sumXY += reference.X * reference.Y
+            sumY += reference.Y
+            sumY2 += reference.Y ^ 2
         Next reference
 
         ReDim A(9)
         ReDim B(3)
 
         If Not m_LatPolynomials Then
-            ReadHeaderLatLon3Set(A, x10, x11, x13, x12, x14, x15)
+            ReadHeaderLatLon3Set(A, count, sumX, sumXY, sumX2, sumY, sumY2)
             B(0) = 0
-            B(1) = x1
-            B(2) = x4
-            B(3) = x5
-            SIMQ(A, B, 3, index)
-            If index = 0 Then
+            B(1) = sumLat
+            B(2) = sumLatX
+            B(3) = sumLatY
+            SIMQ(A, B, 3, singular)
+            If singular = 0 Then
                 m_Lat0 = B(1)
                 m_LatX1 = B(2)
                 m_LatY1 = B(3)
@@ -651,12 +640,12 @@ Public Class RasterChart
         End If
 
         If Not m_LonPolynomials Then
-            ReadHeaderLatLon3Set(A, x10, x11, x13, x12, x14, x15)
-            B(1) = x6
-            B(2) = x8
-            B(3) = x9
-            SIMQ(A, B, 3, index)
-            If index = 0 Then
+            ReadHeaderLatLon3Set(A, count, sumX, sumXY, sumX2, sumY, sumY2)
+            B(1) = sumLon
+            B(2) = sumLonX
+            B(3) = sumLonY
+            SIMQ(A, B, 3, singular)
+            If singular = 0 Then
                 m_Lon0 = B(1)
                 m_LonX1 = B(2)
                 m_LonY1 = B(3)
@@ -670,12 +659,12 @@ Public Class RasterChart
         End If
 
         If Not m_XPolynomials Then
-            ReadHeaderLatLon3Set(A, x10, x1, x3, x2, x6, x7)
-            B(1) = x11
-            B(2) = x4
-            B(3) = x8
-            SIMQ(A, B, 3, index)
-            If index = 0 Then
+            ReadHeaderLatLon3Set(A, count, sumLat, sumLatLon, sumLat2, sumLon, sumLon2)
+            B(1) = sumX
+            B(2) = sumLatX
+            B(3) = sumLonX
+            SIMQ(A, B, 3, singular)
+            If singular = 0 Then
                 m_X0 = B(1)
                 m_XLat1 = B(2)
                 m_XLon1 = B(3)
@@ -689,12 +678,12 @@ Public Class RasterChart
         End If
 
         If Not m_YPolynomials Then
-            ReadHeaderLatLon3Set(A, x10, x1, x3, x2, x6, x7)
-            B(1) = x14
-            B(2) = x5
-            B(3) = x9
-            SIMQ(A, B, 3, index)
-            If index = 0 Then
+            ReadHeaderLatLon3Set(A, count, sumLat, sumLatLon, sumLat2, sumLon, sumLon2)
+            B(1) = sumY
+            B(2) = sumLatY
+            B(3) = sumLonY
+            SIMQ(A, B, 3, singular)
+            If singular = 0 Then
                 m_Y0 = B(1)
                 m_YLat1 = B(2)
                 m_YLon1 = B(3)
@@ -710,170 +699,143 @@ Public Class RasterChart
         Return True
     End Function
     Private Function ReadHeaderLatLon5() As Boolean
-        Dim index As Integer
-        Dim count As Integer
+        Dim singular As Integer
         Dim A() As Double
         Dim B() As Double
-        Dim x1 As Double
-        Dim x2 As Double
-        Dim x3 As Double
-        Dim x4 As Double
-        Dim x5 As Double
-        Dim x6 As Double
-        Dim x7 As Double
-        Dim x8 As Double
-        Dim x9 As Double
-        Dim x10 As Double
-        Dim x11 As Double
-        Dim x12 As Double
-        Dim x13 As Double
-        Dim x14 As Double
-        Dim x15 As Double
-        Dim x16 As Double
-        Dim x17 As Double
-        Dim x18 As Double
-        Dim x19 As Double
-        Dim x20 As Double
-        Dim x21 As Double
-        Dim x22 As Double
-        Dim x23 As Double
-        Dim x24 As Double
-        Dim x25 As Double
-        Dim x26 As Double
-        Dim x27 As Double
-        Dim x28 As Double
-        Dim x29 As Double
-        Dim x30 As Double
-        Dim x31 As Double
-        Dim x32 As Double
-        Dim x33 As Double
-        Dim x34 As Double
-        Dim x35 As Double
-        Dim x36 As Double
-        Dim x37 As Double
-        Dim x38 As Double
-        Dim x39 As Double
-        Dim x40 As Double
-        Dim x41 As Double
-        Dim x42 As Double
-        Dim x43 As Double
-        Dim x44 As Double
-        Dim x45 As Double
-        Dim x46 As Double
-        Dim x47 As Double
-        Dim x48 As Double
-        Dim x49 As Double
-        Dim x50 As Double
+        Dim sumLat As Double
+        Dim sumLatLon As Double
+        Dim sumLatLon2 As Double
+        Dim sumLatX As Double
+        Dim sumLatX2 As Double
+        Dim sumLatY As Double
+        Dim sumLatY2 As Double
+        Dim sumLat2 As Double
+        Dim sumLat2Lon As Double
+        Dim sumLat2Lon2 As Double
+        Dim sumLat2X As Double
+        Dim sumLat2Y As Double
+        Dim sumLat3 As Double
+        Dim sumLat4 As Double
+        Dim sumLon As Double
+        Dim sumLonX As Double
+        Dim sumLonX2 As Double
+        Dim sumLonY As Double
+        Dim sumLonY2 As Double
+        Dim sumLon2 As Double
+        Dim sumLon2X As Double
+        Dim sumLon2Y As Double
+        Dim sumLon3 As Double
+        Dim sumLon4 As Double
+        Dim count As Double
+        Dim sumX As Double
+        Dim sumXY As Double
+        Dim sumXY2 As Double
+        Dim sumX2 As Double
+        Dim sumX2Y As Double
+        Dim sumX2Y2 As Double
+        Dim sumX3 As Double
+        Dim sumX4 As Double
+        Dim sumY As Double
+        Dim sumY2 As Double
+        Dim sumY3 As Double
+        Dim sumY4 As Double
 
-        x1 = 0
-        x2 = 0
-        x3 = 0
-        x4 = 0
-        x5 = 0
-        x6 = 0
-        x7 = 0
-        x8 = 0
-        x9 = 0
-        x10 = 0
-        x11 = 0
-        x12 = 0
-        x13 = 0
-        x14 = 0
-        x15 = 0
-        x16 = 0
-        x17 = 0
-        x18 = 0
-        x19 = 0
-        x20 = 0
-        x21 = 0
-        x22 = 0
-        x23 = 0
-        x24 = 0
-        x25 = 0
-        x26 = 0
-        x27 = 0
-        x28 = 0
-        x29 = 0
-        x30 = 0
-        x31 = 0
-        x32 = 0
-        x33 = 0
-        x34 = 0
-        x35 = 0
-        x36 = 0
-        x37 = 0
-        x38 = 0
-        x39 = 0
-        x40 = 0
-        x41 = 0
-        x42 = 0
-        x43 = 0
-        x44 = 0
-        x45 = 0
-        x46 = 0
-        x47 = 0
-        x48 = 0
-        x49 = 0
-        x50 = 0
+        sumLat = 0
+        sumLatLon = 0
+        sumLatLon2 = 0
+        sumLatX = 0
+        sumLatX2 = 0
+        sumLatY = 0
+        sumLatY2 = 0
+        sumLat2 = 0
+        sumLat2Lon = 0
+        sumLat2Lon2 = 0
+        sumLat2X = 0
+        sumLat2Y = 0
+        sumLat3 = 0
+        sumLat4 = 0
+        sumLon = 0
+        sumLonX = 0
+        sumLonX2 = 0
+        sumLonY = 0
+        sumLonY2 = 0
+        sumLon2 = 0
+        sumLon2X = 0
+        sumLon2Y = 0
+        sumLon3 = 0
+        sumLon4 = 0
+        count = 0
+        sumX = 0
+        sumXY = 0
+        sumXY2 = 0
+        sumX2 = 0
+        sumX2Y = 0
+        sumX2Y2 = 0
+        sumX3 = 0
+        sumX4 = 0
+        sumY = 0
+        sumY2 = 0
+        sumY3 = 0
+        sumY4 = 0
         For Each reference In m_Reference
-            x1 += reference.Lat
-            x2 += reference.Lat * reference.Lon
-            x3 += reference.Lat * reference.Lon ^ 2
-            x4 += reference.Lat * reference.X
-            x5 += reference.Lat * reference.X ^ 2
-            x6 += reference.Lat * reference.Y
-            x7 += reference.Lat * reference.Y ^ 2
+            sumLat += reference.Lat
+            sumLatLon += reference.Lat * reference.Lon
+            sumLatLon2 += reference.Lat * reference.Lon ^ 2
+            sumLatX += reference.Lat * reference.X
+            sumLatX2 += reference.Lat * reference.X ^ 2
+            sumLatY += reference.Lat * reference.Y
+            sumLatY2 += reference.Lat * reference.Y ^ 2
 
-            x8 += reference.Lat ^ 2
-            x9 += reference.Lat ^ 2 * reference.Lon
-            x10 += reference.Lat ^ 2 * reference.Lon ^ 2
-            x11 += reference.Lat ^ 2 * reference.X
-            x12 += reference.Lat ^ 2 * reference.Y
-            x13 += reference.Lat ^ 3
-            x14 += reference.Lat ^ 4
+            sumLat2 += reference.Lat ^ 2
+            sumLat2Lon += reference.Lat ^ 2 * reference.Lon
+            sumLat2Lon2 += reference.Lat ^ 2 * reference.Lon ^ 2
+            sumLat2X += reference.Lat ^ 2 * reference.X
+            sumLat2Y += reference.Lat ^ 2 * reference.Y
+            sumLat3 += reference.Lat ^ 3
+            sumLat4 += reference.Lat ^ 4
 
-            x15 += reference.Lon
-            x16 += reference.Lon * reference.X
-            x17 += reference.Lon * reference.X ^ 2
-            x18 += reference.Lon * reference.Y
-            x19 += reference.Lon * reference.Y ^ 2
+            sumLon += reference.Lon
+            sumLonX += reference.Lon * reference.X
+            sumLonX2 += reference.Lon * reference.X ^ 2
+            sumLonY += reference.Lon * reference.Y
+            sumLonY2 += reference.Lon * reference.Y ^ 2
 
-            x20 += reference.Lon ^ 2
-            x21 += reference.Lon ^ 2 * reference.X
-            x22 += reference.Lon ^ 2 * reference.Y
-            x23 += reference.Lon ^ 3
-            x24 += reference.Lon ^ 4
+            sumLon2 += reference.Lon ^ 2
+            sumLon2X += reference.Lon ^ 2 * reference.X
+            sumLon2Y += reference.Lon ^ 2 * reference.Y
+            sumLon3 += reference.Lon ^ 3
+            sumLon4 += reference.Lon ^ 4
 
-            x25 += 1
-            x26 += reference.X
-            x27 += reference.X * reference.Y
-            x28 += reference.X * reference.Y ^ 2
+            count += 1
+            sumX += reference.X
+            sumXY += reference.X * reference.Y
+            sumXY2 += reference.X * reference.Y ^ 2
 
-            x29 += reference.X ^ 2
-            x30 += reference.X ^ 2 * reference.Y
-            x31 += reference.X ^ 2 * reference.Y ^ 2
-            x32 += reference.X ^ 3
-            x33 += reference.X ^ 4
+            sumX2 += reference.X ^ 2
+            sumX2Y += reference.X ^ 2 * reference.Y
+            sumX2Y2 += reference.X ^ 2 * reference.Y ^ 2
+            sumX3 += reference.X ^ 3
+            sumX4 += reference.X ^ 4
 
-            x34 += reference.Y
-            x35 += reference.Y ^ 2
-            x36 += reference.Y ^ 3
-            x37 += reference.Y ^ 4
+            sumY += reference.Y
+            sumY2 += reference.Y ^ 2
+            sumY3 += reference.Y ^ 3
+            sumY4 += reference.Y ^ 4
         Next reference
 
         ReDim A(25)
         ReDim B(5)
 
         If Not m_LatPolynomials Then
-            ReadHeaderLatLon5Set(A, x25, x26, x27, x28, x29, x30, _
-                                    x31, x32, x33, x34, x35, x36, x37)
-            B(1) = x1
-            B(2) = x4
-            B(3) = x5
-            B(4) = x6
-            B(5) = x7
-            SIMQ(A, B, 5, index)
-            If index = 0 Then
+            ReadHeaderLatLon5Set(A, count, sumX, sumXY, sumXY2, sumX2, sumX2Y, _
+                                    sumX2Y2, sumX3, sumX4, sumY, sumY2, sumY3, sumY4)
+            B(1) = sumLat
+            B(2) = sumLatX
+            B(3) = sumLatX2
+            B(4) = sumLatY
+            B(5) = sumLatY2
+            SIMQ(A, B, 5, singular)
+            If singular = 0 Then
                 m_Lat0 = B(1)
                 m_LatX1 = B(2)
                 m_LatX2 = B(3)
@@ -887,15 +849,15 @@ Public Class RasterChart
         End If
 
         If Not m_LonPolynomials Then
-            ReadHeaderLatLon5Set(A, x25, x26, x27, x28, x29, x30, _
-                                    x31, x32, x33, x34, x35, x36, x37)
-            B(1) = x15
-            B(2) = x16
-            B(3) = x17
-            B(4) = x18
-            B(5) = x19
-            SIMQ(A, B, 5, index)
-            If index = 0 Then
+            ReadHeaderLatLon5Set(A, count, sumX, sumXY, sumXY2, sumX2, sumX2Y, _
+                                    sumX2Y2, sumX3, sumX4, sumY, sumY2, sumY3, sumY4)
+            B(1) = sumLon
+            B(2) = sumLonX
+            B(3) = sumLonX2
+            B(4) = sumLonY
+            B(5) = sumLonY2
+            SIMQ(A, B, 5, singular)
+            If singular = 0 Then
                 m_Lon0 = B(1)
                 m_LonX1 = B(2)
                 m_LonX2 = B(3)
@@ -909,15 +871,15 @@ Public Class RasterChart
         End If
 
         If Not m_XPolynomials Then
-            ReadHeaderLatLon5Set(A, x25, x1, x2, x3, x8, x9, _
-                                    x10, x13, x14, x15, x20, x23, x24)
-            B(1) = x26
-            B(2) = x4
-            B(3) = x11
-            B(4) = x16
-            B(5) = x21
-            SIMQ(A, B, 5, index)
-            If index = 0 Then
+            ReadHeaderLatLon5Set(A, count, sumLat, sumLatLon, sumLatLon2, sumLat2, sumLat2Lon, _
+                                    sumLat2Lon2, sumLat3, sumLat4, sumLon, sumLon2, sumLon3, sumLon4)
+            B(1) = sumX
+            B(2) = sumLatX
+            B(3) = sumLat2X
+            B(4) = sumLonX
+            B(5) = sumLon2X
+            SIMQ(A, B, 5, singular)
+            If singular = 0 Then
                 m_X0 = B(1)
                 m_XLat1 = B(2)
                 m_XLat2 = B(3)
@@ -931,15 +893,15 @@ Public Class RasterChart
         End If
 
         If Not m_YPolynomials Then
-            ReadHeaderLatLon5Set(A, x25, x1, x2, x3, x8, x9, _
-                                    x10, x13, x14, x15, x20, x23, x24)
-            B(1) = x34
-            B(2) = x6
-            B(3) = x12
-            B(4) = x18
-            B(5) = x22
-            SIMQ(A, B, 5, index)
-            If index = 0 Then
+            ReadHeaderLatLon5Set(A, count, sumLat, sumLatLon, sumLatLon2, sumLat2, sumLat2Lon, _
+                                    sumLat2Lon2, sumLat3, sumLat4, sumLon, sumLon2, sumLon3, sumLon4)
+            B(1) = sumY
+            B(2) = sumLatY
+            B(3) = sumLat2Y
+            B(4) = sumLonY
+            B(5) = sumLon2Y
+            SIMQ(A, B, 5, singular)
+            If singular = 0 Then
                 m_Y0 = B(1)
                 m_YLat1 = B(2)
                 m_YLat2 = B(3)
@@ -1788,11 +1750,11 @@ Statement_4:
         Next i
 
     End Sub
-    Private Sub ReadHeaderLatLon3Set(ByRef a() As Double, ByVal sum As Double, _
+    Private Sub ReadHeaderLatLon3Set(ByRef a() As Double, ByVal count As Double, _
                                      ByVal sumX As Double, ByVal sumXY As Double, _
                                      ByVal sumX2 As Double, ByVal sumY As Double, _
                                      ByVal sumY2 As Double)
-        a(1) = sum
+        a(1) = count
         a(2) = sumX
         a(3) = sumY
         a(4) = sumX
@@ -1802,13 +1764,13 @@ Statement_4:
         a(8) = sumXY
         a(9) = sumY2
     End Sub
-    Private Sub ReadHeaderLatLon5Set(ByRef a() As Double, ByVal sum As Double, _
+    Private Sub ReadHeaderLatLon5Set(ByRef a() As Double, ByVal count As Double, _
                                      ByVal sumX As Double, ByVal sumXY As Double, ByVal sumXY2 As Double, _
                                      ByVal sumX2 As Double, ByVal sumX2Y As Double, ByVal sumX2Y2 As Double, _
                                      ByVal sumX3 As Double, ByVal sumX4 As Double, _
                                      ByVal sumY As Double, ByVal sumY2 As Double, ByVal sumY3 As Double, _
                                      ByVal sumY4 As Double)
-        a(1) = sum
+        a(1) = count
         a(2) = sumX
         a(3) = sumX2
         a(4) = sumY

@@ -1683,14 +1683,13 @@ Public Class RasterChart
     End Function
     Private Sub SIMQ(ByRef A() As Double, ByRef B() As Double, ByVal N As Integer, ByRef Ks As Integer)
         Dim Akk, Save As Double
-        Dim i, j, jk, IJ, IK, IP, K, KJ, KK, KK1, KY, L, Nn, NJ, NK, NY, C1 As Integer
+        Dim i, j, JK, IJ, IK, IP, K, KK, KK1, KY, L, NN, NJ, NK, NY, C1 As Integer
 
         Const C As Double = 0
         Ks = 0
         NJ = 0 - N
 
         For K = 1 To N
-            KK = K + 1
             NJ = NJ + N + 1
             Akk = 0
             JK = NJ - K

@@ -405,12 +405,12 @@ Public Class RasterChart
                                     ByRef pixels() As Integer) As Boolean
         Dim pixelColor As Integer
         Dim b(4) As Integer
-        Dim x, y1, y2, i, indexRef, pixelCount, pixelIndex, row As Integer
-        Dim scaleX As Double
-        Dim scaleY As Double
+        Dim x, xEnd, xStart, i, indexRef, pixelCount, pixelIndex, row As Integer
+        Dim xOrigin As Double
+        Dim xScale As Double
 
-        scaleX = m_RegionXMin + 1
-        scaleY = (bitmap.Width - 1) / (m_RegionXMax - m_RegionXMin)
+        xOrigin = m_RegionXMin + 1
+        xScale = (bitmap.Width - 1) / (m_RegionXMax - m_RegionXMin)
 
         m_Stream.Seek(-4, IO.SeekOrigin.End)
         For i = 0 To 3
@@ -457,43 +457,43 @@ Public Class RasterChart
                 Return False
             End If
 
-            y1 = (x - scaleX) * scaleY
-            y2 = (x - pixelCount - scaleX) * scaleY
-            If y1 = y2 Then
-                y2 = (x - scaleX) * scaleY
-                If y2 >= 0 Then
-                    If y2 < bitmap.Width Then
+            xEnd = (x - xOrigin) * xScale
+            xStart = (x - pixelCount - xOrigin) * xScale
+            If xEnd = xStart Then
+                xStart = (x - xOrigin) * xScale
+                If xStart >= 0 Then
+                    If xStart < bitmap.Width Then
                         If setPixels Then
-                            pixels(y2) = pixels(y2) And m_PixelColorArgb(pixelIndex)
+                            pixels(xStart) = pixels(xStart) And m_PixelColorArgb(pixelIndex)
                         Else
-                            bitmap.SetPixel(y2, y, m_PixelColor(pixelIndex))
+                            bitmap.SetPixel(xStart, y, m_PixelColor(pixelIndex))
                         End If
                     Else
                         Return True
                     End If
                 End If
             Else
-                If y2 < 0 Then y2 = 0
-                If y1 >= 0 Then
-                    If y2 < bitmap.Width Then
-                        If y1 >= bitmap.Width Then
+                If xStart < 0 Then xStart = 0
+                If xEnd >= 0 Then
+                    If xStart < bitmap.Width Then
+                        If xEnd >= bitmap.Width Then
                             If setPixels Then
-                                For pixelCount = y2 To bitmap.Width - 1
+                                For pixelCount = xStart To bitmap.Width - 1
                                     pixels(pixelCount) = pixels(pixelCount) And m_PixelColorArgb(pixelIndex)
                                 Next pixelCount
                             Else
                                 m_Pen.Color = m_PixelColor(pixelIndex)
-                                m_Graphics.DrawLine(m_Pen, y2, y, bitmap.Width - 1, y)
+                                m_Graphics.DrawLine(m_Pen, xStart, y, bitmap.Width - 1, y)
                             End If
                             Return True
                         Else
                             If setPixels Then
-                                For pixelCount = y2 To y1
+                                For pixelCount = xStart To xEnd
                                     pixels(pixelCount) = pixels(pixelCount) And m_PixelColorArgb(pixelIndex)
                                 Next pixelCount
                             Else
                                 m_Pen.Color = m_PixelColor(pixelIndex)
-                                m_Graphics.DrawLine(m_Pen, y2, y, y1, y)
+                                m_Graphics.DrawLine(m_Pen, xStart, y, xEnd, y)
                             End If
                         End If
                     Else
@@ -1918,22 +1918,20 @@ Statement_4:
         Dim origin As Long
         Dim x As Integer
         Dim y As Integer
-        Dim color As Drawing.Color
-        Dim y2 As Integer
+        Dim xRunEnd As Integer
 
         WriteByte(m_PixelDepth)
         For y = 0 To m_Bitmap.Height - 1
             indexList.Add(m_Stream.Position)
             WriteCompressedNumber(y + 1)
             For x = 0 To m_Bitmap.Width - 1
-                color = m_Bitmap.GetPixel(x, y)
-                argb = color.ToArgb()
-                For y2 = x + 1 To m_Bitmap.Width - 1
-                    If argb <> m_Bitmap.GetPixel(y2, y).ToArgb() Then Exit For
-                Next y2
-                y2 -= 1
-                WriteCompressedPixelCount(argb, y2 - x + 1)
-                x = y2
+                argb = m_Bitmap.GetPixel(x, y).ToArgb()
+                For xRunEnd = x + 1 To m_Bitmap.Width - 1
+                    If argb <> m_Bitmap.GetPixel(xRunEnd, y).ToArgb() Then Exit For
+                Next xRunEnd
+                xRunEnd -= 1
+                WriteCompressedPixelCount(argb, xRunEnd - x + 1)
+                x = xRunEnd
             Next x
             WriteByte(0)
         Next y

@@ -931,12 +931,10 @@ Public Class RasterChart
     Public Function ReadHeaderKap(ByRef headerList As List(Of String)) As Boolean
         Dim b As Integer
         Dim k As Integer
-        Dim names As New List(Of String)
+        Dim lines As New List(Of String)
         Dim sb1 As New System.Text.StringBuilder
         Dim str1 As String = ""
 
-        names = New List(Of String)
-        sb1.Length = 0
         While m_Stream.Length > 0
             b = m_Stream.ReadByte()
             If b = -1 Then Exit While
@@ -957,7 +955,7 @@ Public Class RasterChart
                     If Not IsNothing(headerList) Then
                         headerList.Add(str1)
                     End If
-                    names.Add(str1)
+                    lines.Add(str1)
 
                 Case Else
                     sb1.Append(Chr(b))
@@ -968,17 +966,17 @@ Public Class RasterChart
             Return False
         End If
 
-        For j As Integer = names.Count - 1 To 0 Step -1
-            If names.Item(j).Length = 0 Then
-                names.RemoveAt(j)
-            ElseIf names.Item(j).Substring(0, 1) = " " Then
-                names.Item(j - 1) = names.Item(j - 1) & "," & names.Item(j)
-                names.RemoveAt(j)
+        For j As Integer = lines.Count - 1 To 0 Step -1
+            If lines.Item(j).Length = 0 Then
+                lines.RemoveAt(j)
+            ElseIf lines.Item(j).Substring(0, 1) = " " Then
+                lines.Item(j - 1) = lines.Item(j - 1) & "," & lines.Item(j)
+                lines.RemoveAt(j)
             End If
         Next j
 
-        For j As Integer = 0 To names.Count - 1
-            str1 = names.Item(j)
+        For j As Integer = 0 To lines.Count - 1
+            str1 = lines.Item(j)
             If str1.Length < 4 Then
                 Continue For
             End If
@@ -1311,7 +1309,6 @@ Public Class RasterChart
         Dim sb1 As New System.Text.StringBuilder
         Dim str1 As String = ""
 
-        sb1.Length = 0
         While m_Stream.Length > 0
             b = m_Stream.ReadByte()
             If b = -1 Then Exit While

@@ -1794,8 +1794,8 @@ Statement_4:
     End Sub
 
     Public Function OpenDirectoyDialog(ByRef directoryName As String) As DialogResult
-        Dim Form As New FolderBrowserDialog
-        With Form
+        Dim dialog As New FolderBrowserDialog
+        With dialog
             .SelectedPath = directoryName
             OpenDirectoyDialog = .ShowDialog()
             If OpenDirectoyDialog = Windows.Forms.DialogResult.OK Then
@@ -1805,8 +1805,8 @@ Statement_4:
     End Function
 
     Public Function OpenFileDialog(ByRef fileName As String) As DialogResult
-        Dim Form As New OpenFileDialog
-        With Form
+        Dim dialog As New OpenFileDialog
+        With dialog
             Dim i As Integer = fileName.LastIndexOf("\")
             If i <> -1 Then
                 .InitialDirectory = fileName.Substring(0, i)
